@@ -300,56 +300,56 @@ Module mdlMain
                 GetDataFromQB(4, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getexpense"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(5, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getemployee"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(0, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getvendor"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(1, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getclient"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(2, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getproject"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(3, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "gettimeentry"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(8, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getexpenseentry"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(7, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getinvoice"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
@@ -357,14 +357,14 @@ Module mdlMain
                 GetDataFromQB(14, "", True, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getpayment"
                 gs_ConnectString = strArray(1)
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(10, "", False, False)
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
-                End
+                Exit Sub
             Case "getall"
                 gs_ConnectString = strArray(1)
                 If MessageBox.Show(
@@ -433,7 +433,7 @@ Module mdlMain
                     gs_AppName,
                     MessageBoxButtons.OK,
                     MessageBoxIcon.Information)
-                End
+                Exit Sub
         End Select
     End Sub
 

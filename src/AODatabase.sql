@@ -1,0 +1,22 @@
+-- The plainest AO database that the sync tool reads: sqlite3 ao.db < src/AODatabase.sql
+CREATE TABLE AOSTable (ParamName VARCHAR(100) PRIMARY KEY, ParamValue VARCHAR(255));
+INSERT INTO AOSTable (ParamName, ParamValue) VALUES ('QBSYNC_COMPLETE', '0');
+INSERT INTO AOSTable (ParamName, ParamValue) VALUES ('GENERAL_SYBASEINSTANCE', '');
+INSERT INTO AOSTable (ParamName, ParamValue) VALUES ('AOQB_CANCELPRESSED', '0');
+INSERT INTO AOSTable (ParamName, ParamValue) VALUES ('QBSYNC_COMPANYFILE', '');
+CREATE TABLE ol_client (eo_version INTEGER);
+INSERT INTO ol_client (eo_version) VALUES (0);
+CREATE TABLE Employees (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100));
+CREATE TABLE Vendors (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100));
+CREATE TABLE Clients (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100));
+CREATE TABLE Projects (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100), Client VARCHAR(100));
+CREATE TABLE Activities (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100), Rate NUMERIC);
+CREATE TABLE Expenses (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Name VARCHAR(100), Rate NUMERIC);
+CREATE TABLE ExpenseEntries (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Employee VARCHAR(100), Project VARCHAR(100),
+    Expense VARCHAR(100), EntryDate DATE, Amount NUMERIC);
+CREATE TABLE TimeEntries (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Employee VARCHAR(100), Project VARCHAR(100),
+    Activity VARCHAR(100), EntryDate DATE, Hours NUMERIC);
+CREATE TABLE Invoices (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Client VARCHAR(100), Project VARCHAR(100),
+    EntryDate DATE, Amount NUMERIC);
+CREATE TABLE Payments (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Client VARCHAR(100), EntryDate DATE, Amount NUMERIC);
+CREATE TABLE CreditMemos (id INTEGER PRIMARY KEY, qb_id VARCHAR(50), Client VARCHAR(100), EntryDate DATE, Amount NUMERIC);
