@@ -272,7 +272,7 @@ Module mdlMain
                 strSubKey = ""
                 strParamValues = "AOQB_CANCELPRESSED"
                 If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
-
+                    SendDataToQB(7, "", True, False)
                 End If
                 strSubKey = ""
                 strParamValues = "AOQB_CANCELPRESSED"
@@ -506,7 +506,7 @@ Module mdlMain
             strMakeV = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location) _
                 .FileBuildPart
 
-            If (CInt(strUpdateMajorV) >= CInt(strMajorV)) And (CInt(strUpdateMinorV) >= CInt(strMinorV)) And (CInt(strUpdateMakeV) > CInt(strMakeV)) Then
+            If New Version(CInt(strUpdateMajorV), CInt(strUpdateMinorV), CInt(strUpdateMakeV)) > New Version(CInt(strMajorV), CInt(strMinorV), CInt(strMakeV)) Then
                 If strCriticalUpdate <> "1" Then
                     strUpdatesText = ""
                     If Not MessageOnly Then
@@ -514,7 +514,7 @@ Module mdlMain
                             Dim lngRC As Long
                             lngRC =
                                 CopyFile(gs_AutoUpdateFolder & "\AOQB2011Update.exe",
-                                         My.Application.Info.DirectoryPath & "\AOQB2011Update.exe", 0)
+                                         My.Application.Info.DirectoryPath & "\AOQBUpdate.exe", 0)
                             If gs_AutoUpdateFolder.Equals(My.Application.Info.DirectoryPath) Then
                                 lngRC = 1
                             End If
@@ -682,6 +682,9 @@ Module mdlMain
                                 CopyFile(
                                     gs_AutoUpdateFolder & "\AOQBUpdate.exe",
                                     AppPath & "\AOQBUpdate.exe", 0)
+                            If gs_AutoUpdateFolder.Equals(AppPath) Then
+                                lngRC = 1
+                            End If
                             If Not lngRC = 0 Then
                                 gf_SaveRegSetting("AO2011", "GENERAL", "RunUpdate", "1")
                             End If
@@ -707,7 +710,7 @@ Module mdlMain
                 GetWebDoc = "Done"
             Else
                 Dim sr As IO.StreamReader
-                sr = New System.IO.StreamReader(objRes.GetResponseStream(), System.Text.Encoding.UTF7)
+                sr = New System.IO.StreamReader(objRes.GetResponseStream(), System.Text.Encoding.UTF8)
                 GetWebDoc = sr.ReadToEnd
                 sr.Close()
             End If

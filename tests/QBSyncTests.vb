@@ -56,6 +56,27 @@ Public Class QBSyncTests
     End Sub
 
     <Fact>
+    Public Sub SendAllSendsExpenseEntries()
+        gf_WriteSettings("", "QBSYNC_COMPANYFILE", m_strCompanyFile)
+        fp_Query("INSERT INTO ExpenseEntries (Employee, Amount) VALUES ('Ann', 12.5)")
+        ' SendAll ends the program, and its last send waits on a message: it runs apart until the entry is sent
+        Dim prcSync As Process = Process.Start("mono",
+            """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AOQBClient2011Net.exe") & """ ""SendAll?" & gs_ConnectString & """")
+        Dim objID As Object = DBNull.Value
+        For intTry As Integer = 1 To 120
+            Threading.Thread.Sleep(500)
+            Try
+                objID = fp_Query("SELECT qb_id FROM ExpenseEntries")
+            Catch ex As Exception
+            End Try
+            If Not IsDBNull(objID) Then Exit For
+        Next
+        prcSync.Kill()
+        g_objAOQB.ConnectToQB(True, m_strCompanyFile)
+        Assert.Equal(objID, g_objAOQB.GetList("Bill").Single()("ListID"))
+    End Sub
+
+    <Fact>
     Public Sub SyncSettingsOKStoresTheCompanyFileThatTheSyncReads()
         File.WriteAllText(m_strCompanyFile, "<Company><Customer><ListID>C1</ListID><Name>Acme</Name></Customer></Company>")
         Dim frmSettings As New frmSyncSettings
