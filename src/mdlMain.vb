@@ -239,49 +239,49 @@ Module mdlMain
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 SendDataToQB(4, "", True, False)
                 Dim strSubKey As String = ""
-                Dim strParamValues As String = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                Dim strParamName As String = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(5, "", True, False)
                 End If
 
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(0, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(1, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(2, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(3, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(8, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(7, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(9, "", True, False)
                 End If
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
-                If gf_GetSettings(strSubKey, strParamValues, "0") = 0 Then
+                strParamName = "AOQB_CANCELPRESSED"
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then
                     SendDataToQB(10, "", False, False)
                 End If
                 gf_WriteSettings("", "AOQB_CANCELPRESSED", "0")
@@ -376,54 +376,54 @@ Module mdlMain
                 g_objAOQB = New AOQBClient2011.CAOQBBridge
                 GetDataFromQB(4, "", True, False)
                 Dim strSubKey As String = ""
-                Dim strParamValues As String = "AOQB_CANCELPRESSED"
+                Dim strParamName As String = "AOQB_CANCELPRESSED"
 
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(0, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(0, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(1, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(1, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(2, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(2, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(3, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(3, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(8, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(8, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(7, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(7, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(9, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(9, "", True, False)
                 strSubKey = ""
-                strParamValues = "AOQB_CANCELPRESSED"
+                strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamValues, CStr(0)) = 0 Then GetDataFromQB(10, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(10, "", True, False)
                 gf_WriteSettings("", "AOQB_CANCELPRESSED", CStr(0))
 
                 g_objAOQB.ConnectToQB(False)
