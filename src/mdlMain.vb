@@ -379,52 +379,52 @@ Module mdlMain
                 Dim strParamName As String = "AOQB_CANCELPRESSED"
 
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(5, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(5, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(0, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(0, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(1, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(1, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(2, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(2, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(3, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(3, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(8, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(8, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(7, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(7, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(9, "", True, False)
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(9, "", True, False)
                 strSubKey = ""
                 strParamName = "AOQB_CANCELPRESSED"
 
-                If gf_GetSettings(strSubKey, strParamName, CStr(0)) = 0 Then GetDataFromQB(10, "", True, False)
-                gf_WriteSettings("", "AOQB_CANCELPRESSED", CStr(0))
+                If gf_GetSettings(strSubKey, strParamName, "0") = 0 Then GetDataFromQB(10, "", True, False)
+                gf_WriteSettings("", "AOQB_CANCELPRESSED", "0")
 
                 g_objAOQB.ConnectToQB(False)
                 g_objAOQB = Nothing
