@@ -15,18 +15,18 @@ Module mdlMain
             gs_AutoUpdateFolder = Application.StartupPath
             AppPath = Application.StartupPath
             gp_GetUpdates(True)
-            Dim strGT As String = "01. ConnectionString_Eg"
-            strGT = strGT & vbCrLf & "02. SyncSettings?{ConnectionString}"
-            strGT = strGT & vbCrLf & "03. GetActivity?{ConnectionString}"
-            strGT = strGT & vbCrLf & "04. GetExpense?{ConnectionString}"
-            strGT = strGT & vbCrLf & "05. GetEmployee?{ConnectionString}"
-            strGT = strGT & vbCrLf & "06. GetVendor?{ConnectionString}"
-            strGT = strGT & vbCrLf & "07. GetClient?{ConnectionString}"
-            strGT = strGT & vbCrLf & "08. GetProject?{ConnectionString}"
-            strGT = strGT & vbCrLf & "09. GetTimeEntry?{ConnectionString}"
-            strGT = strGT & vbCrLf & "10. GetExpenseEntry?{ConnectionString}"
-            strGT = strGT & vbCrLf & "11. GetInvoice?{ConnectionString}"
-            strGT = strGT & vbCrLf & "12. GetPayment?{ConnectionString}"
+            Dim strCommandList As String = "01. ConnectionString_Eg"
+            strCommandList = strCommandList & vbCrLf & "02. SyncSettings?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "03. GetActivity?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "04. GetExpense?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "05. GetEmployee?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "06. GetVendor?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "07. GetClient?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "08. GetProject?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "09. GetTimeEntry?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "10. GetExpenseEntry?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "11. GetInvoice?{ConnectionString}"
+            strCommandList = strCommandList & vbCrLf & "12. GetPayment?{ConnectionString}"
 
 
             Dim strParameters As String = Command()
@@ -41,7 +41,7 @@ Module mdlMain
                 If vstrParams.Length = 0 OrElse
                     ((vstrParams.Length = 1) And (vstrParams(0).Trim = "")) Then
                     gp_ShowMessage("No parameter specified.")
-                    gp_ShowMessage(strGT)
+                    gp_ShowMessage(strCommandList)
                     End
                 ElseIf vstrParams.Length = 1 AndAlso
                         vstrParams(0).Trim.ToLower = "connectionstring_eg" Then
@@ -50,7 +50,7 @@ Module mdlMain
                 ElseIf vstrParams.Length = 1 OrElse
                         vstrParams(1).Trim = "" Then
                     gp_ShowMessage("Connection string not specified or Parameter not in correct format.")
-                    gp_ShowMessage(strGT)
+                    gp_ShowMessage(strCommandList)
                     End
                 End If
 
@@ -151,7 +151,7 @@ Module mdlMain
             ElseIf vstrParams(0).ToLower.StartsWith("send") Then
                 fp_SendToQB(vstrParams)
             Else
-                gp_ShowMessage(strGT)
+                gp_ShowMessage(strCommandList)
             End If
 
         Catch ex As Exception
