@@ -563,11 +563,11 @@ Module mdlMain
                         strMessage = strMessage & "\par"
                         strMessage = strMessage & "}"
 
-                        Dim frmAbout As New frmUpdate
-                        frmAbout.txtMessage.Rtf = strMessage
-                        frmAbout.lblLink.Tag = strURLLog
-                        frmAbout.ShowDialog()
-                        frmAbout.BringToFront()
+                        Dim frmNewVersion As New frmUpdate
+                        frmNewVersion.txtMessage.Rtf = strMessage
+                        frmNewVersion.lblLink.Tag = strURLLog
+                        frmNewVersion.ShowDialog()
+                        frmNewVersion.BringToFront()
                     End If
                 End If
                 Exit Sub
